@@ -16,7 +16,7 @@ Public Class Browser
 
     Public Sub Open(Optional ByVal query As String = "")
         Url = New Uri(PageUrl & query)
-        Html = Fetch(Url).Content.ReadAsStringAsync().Result
+        Html = Fetch(Url).EnsureSuccessStatusCode().Content.ReadAsStringAsync().Result
     End Sub
 
     Public Function Post(ParamArray ByVal fields As String()) As HttpResponseMessage

@@ -10,6 +10,7 @@ Public Class SignInTests
         browser.Open()
         Assert.Equal("Status: Awaiting Login", browser.Status)
         Assert.Contains("<span id=""DialogTitleLabel"">Security Sign In</span>", browser.Html)
+        Assert.Contains("var AuthUserID = '';" & vbCrLf & "        var AuthDisableADUserID = '';", browser.Html)
         Assert.False(browser.Shows("UserGeneratedPin") OrElse browser.Shows("SubmitButton") OrElse browser.Shows("SystemGeneratedPinLabel"))
         Assert.Equal(1, Regex.Matches(browser.Html, "id=""(ShowDomains|HideDomains)"" style=""display:none;""").Count)
         For Each link As Match In Regex.Matches(browser.Html, "<(?:link|script|img) [^>]*(?:href|src)=""([^""]+)""")
