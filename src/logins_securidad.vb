@@ -30,11 +30,8 @@ Public Class logins_securidad
     ''' </summary>
     Public Shadows Property ValidateRequestMode As ValidateRequestMode
 
-    Private Shared ReadOnly Property Domains As String()
-        Get
-            Return ConfigurationManager.AppSettings("Domains").Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-        End Get
-    End Property
+    Private Shared ReadOnly Domains As String() =
+        ConfigurationManager.AppSettings("Domains").Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         DialogTitleLabel.Text = ConfigurationManager.AppSettings("DialogTitle")
