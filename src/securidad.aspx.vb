@@ -159,10 +159,10 @@ Namespace ASP
         Private Function BuildRadCodeBlock1() As Telerik.Web.UI.RadCodeBlock
             Dim ctrl As New Telerik.Web.UI.RadCodeBlock()
             RadCodeBlock1 = ctrl
-            CType(ctrl, Control).ID = "RadCodeBlock1"
+            ctrl.ID = "RadCodeBlock1"
             ' Content is produced by a render delegate rather than child controls. The session
             ' values are therefore read at render time of each request.
-            CType(ctrl, Control).SetRenderMethodDelegate(AddressOf RenderRadCodeBlock1)
+            ctrl.SetRenderMethodDelegate(AddressOf RenderRadCodeBlock1)
             Return ctrl
         End Function
 
@@ -322,9 +322,9 @@ Namespace ASP
         Private Function BuildRadScriptManager1() As Telerik.Web.UI.RadScriptManager
             Dim ctrl As New Telerik.Web.UI.RadScriptManager()
             RadScriptManager1 = ctrl
-            CType(ctrl, Control).ID = "RadScriptManager1"
+            ctrl.ID = "RadScriptManager1"
             ' The value is in seconds, so 3600 gives asynchronous postbacks up to one hour.
-            CType(ctrl, ScriptManager).AsyncPostBackTimeout = 3600
+            ctrl.AsyncPostBackTimeout = 3600
             Return ctrl
         End Function
 
@@ -344,8 +344,8 @@ Namespace ASP
             RadAjaxManager1 = ctrl
             ' Skins are applied before the other properties are set, so the explicit values below
             ' override anything the theme sets.
-            CType(ctrl, Control).ApplyStyleSheetSkin(Me)
-            CType(ctrl, Control).ID = "RadAjaxManager1"
+            ctrl.ApplyStyleSheetSkin(Me)
+            ctrl.ID = "RadAjaxManager1"
             CType(ctrl, IAttributeAccessor).SetAttribute("AsyncPostBackTimeout", "3600")
             ' An async postback refreshes only the controls listed for its trigger. The timer's
             ' list leaves out Passcode, myHandle and processNextSD, so a tick does not change them
@@ -427,10 +427,10 @@ Namespace ASP
         Private Function BuildUserID() As Telerik.Web.UI.RadSearchBox
             Dim ctrl As New Telerik.Web.UI.RadSearchBox()
             UserID = ctrl
-            CType(ctrl, Control).ApplyStyleSheetSkin(Me)
-            CType(ctrl, Control).ID = "UserID"
-            CType(ctrl, Telerik.Web.UI.RadDataBoundControl).Skin = "Metro"
-            CType(ctrl, Telerik.Web.UI.RadDataBoundControl).Width = New Unit(334.0, UnitType.Pixel)
+            ctrl.ApplyStyleSheetSkin(Me)
+            ctrl.ID = "UserID"
+            ctrl.Skin = "Metro"
+            ctrl.Width = New Unit(334.0, UnitType.Pixel)
             ctrl.DropDownSettings.Height = New Unit(334.0, UnitType.Pixel)
             ctrl.ShowSearchButton = False
             ' The search box is used as a plain input. The default item, search button, loading
@@ -581,11 +581,11 @@ Namespace ASP
         Private Function BuildSubmitButton() As Telerik.Web.UI.RadButton
             Dim ctrl As New Telerik.Web.UI.RadButton()
             SubmitButton = ctrl
-            CType(ctrl, Control).ApplyStyleSheetSkin(Me)
-            CType(ctrl, Control).ID = "SubmitButton"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Skin = "Metro"
+            ctrl.ApplyStyleSheetSkin(Me)
+            ctrl.ID = "SubmitButton"
+            ctrl.Skin = "Metro"
             ctrl.Text = "Submit"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Visible = False
+            ctrl.Visible = False
             CType(ctrl, IAttributeAccessor).SetAttribute("style", "margin-top: 5px;")
             Return ctrl
         End Function
@@ -608,11 +608,11 @@ Namespace ASP
         Private Function BuildGenNewPinButton() As Telerik.Web.UI.RadButton
             Dim ctrl As New Telerik.Web.UI.RadButton()
             GenNewPinButton = ctrl
-            CType(ctrl, Control).ApplyStyleSheetSkin(Me)
-            CType(ctrl, Control).ID = "GenNewPinButton"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Skin = "Metro"
+            ctrl.ApplyStyleSheetSkin(Me)
+            ctrl.ID = "GenNewPinButton"
+            ctrl.Skin = "Metro"
             ctrl.Text = "New PIN"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Visible = False
+            ctrl.Visible = False
             ctrl.ToolTip = "Click to generate a new PIN"
             ' The negative margin pulls the button left into the space of the PIN label's cell.
             CType(ctrl, IAttributeAccessor).SetAttribute("style", "margin-left: -30px;")
@@ -622,11 +622,11 @@ Namespace ASP
         Private Function BuildAcceptButton() As Telerik.Web.UI.RadButton
             Dim ctrl As New Telerik.Web.UI.RadButton()
             AcceptButton = ctrl
-            CType(ctrl, Control).ApplyStyleSheetSkin(Me)
-            CType(ctrl, Control).ID = "AcceptButton"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Skin = "Metro"
+            ctrl.ApplyStyleSheetSkin(Me)
+            ctrl.ID = "AcceptButton"
+            ctrl.Skin = "Metro"
             ctrl.Text = "Accept PIN"
-            CType(ctrl, Telerik.Web.UI.RadWebControl).Visible = False
+            ctrl.Visible = False
             ctrl.ToolTip = "Accept the currently displayed PIN"
             Return ctrl
         End Function
